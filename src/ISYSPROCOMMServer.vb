@@ -49,3 +49,15 @@ Public Interface ISYSPROCOMMSettings
     Function GetSettingValue(ByVal SettingName As String, ByVal Parameter1 As String, ByVal Parameter2 As String) As String
 
 End Interface
+
+''' <summary>
+''' Client channels: each contract together with the channel's Open, Close, Abort, State and
+''' OperationTimeout.
+''' </summary>
+Public Interface ISYSPROCOMMServerChannel
+    Inherits ISYSPROCOMMServer, IClientChannel
+End Interface
+
+Public Interface ISYSPROCOMMSettingsChannel
+    Inherits ISYSPROCOMMSettings, IClientChannel
+End Interface

@@ -29,7 +29,7 @@ Public Class InteropUserControl
         'This function needs to be very fast.
 
         Dim oFactory As Object = Nothing
-        Dim oChannel As ISYSPROCOMMServer = Nothing
+        Dim oChannel As ISYSPROCOMMServerChannel = Nothing
 
         Dim pReturnValue As String = String.Empty
         Try
@@ -50,7 +50,7 @@ Public Class InteropUserControl
 
             pBinding = CreateClientBinding()
             pEndpoint = New System.ServiceModel.EndpointAddress(New Uri(MainEndPointAddress))
-            oFactory = New System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServer)(New ServerCallbackListener(UseCompression),
+            oFactory = New System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServerChannel)(New ServerCallbackListener(UseCompression),
                                                                                          pBinding, pEndpoint)
 
             oChannel = oFactory.CreateChannel()
@@ -104,7 +104,7 @@ Public Class InteropUserControl
         'This function needs to be very fast.
 
         Dim oFactory As Object = Nothing
-        Dim oChannel As ISYSPROCOMMServer = Nothing
+        Dim oChannel As ISYSPROCOMMServerChannel = Nothing
 
         Dim pReturnValue As String = String.Empty
         Try
@@ -125,7 +125,7 @@ Public Class InteropUserControl
 
             pBinding = CreateClientBinding()
             pEndpoint = New System.ServiceModel.EndpointAddress(New Uri(MainEndPointAddress))
-            oFactory = New System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServer)(New ServerCallbackListener(UseCompression),
+            oFactory = New System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServerChannel)(New ServerCallbackListener(UseCompression),
                                                                                          pBinding, pEndpoint)
 
             oChannel = oFactory.CreateChannel()
@@ -266,8 +266,8 @@ Public Class InteropUserControl
 
     Private Sub CallServiceStartup()
         'We define the ServiceModel data types
-        Dim oFactory As System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServer) = Nothing
-        Dim oChannel As ISYSPROCOMMServer = Nothing
+        Dim oFactory As System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServerChannel) = Nothing
+        Dim oChannel As ISYSPROCOMMServerChannel = Nothing
 
         Try
             Dim oSYSPROCOMMCallBack As New ServerCallbackListener(UseCompression)
@@ -277,7 +277,7 @@ Public Class InteropUserControl
 
             pBinding = CreateClientBinding()
 
-            oFactory = New System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServer)(New InstanceContext(oSYSPROCOMMCallBack),
+            oFactory = New System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServerChannel)(New InstanceContext(oSYSPROCOMMCallBack),
                                                                                           pBinding, pEndpoint)
 
 
@@ -341,8 +341,8 @@ Public Class InteropUserControl
 
     Private Sub CallServiceTransact()
         'We define the ServiceModel data types
-        Dim oFactory As System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServer) = Nothing
-        Dim oChannel As ISYSPROCOMMServer = Nothing
+        Dim oFactory As System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServerChannel) = Nothing
+        Dim oChannel As ISYSPROCOMMServerChannel = Nothing
 
         Try
             Dim oSYSPROCOMMCallBack As New ServerCallbackListener(UseCompression)
@@ -355,9 +355,9 @@ Public Class InteropUserControl
             'Build up a timeout that can wait for 7 days to timeout.
 
             pBinding.ReceiveTimeout = TimeSpan.FromDays(7)
-            pBinding.ReliableSession.InactivityTimeout = TimeSpan.FromHours(10)
+            If pBinding.ReliableSession IsNot Nothing Then pBinding.ReliableSession.InactivityTimeout = TimeSpan.FromHours(10)
 
-            oFactory = New ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServer)(New InstanceContext(oSYSPROCOMMCallBack),
+            oFactory = New ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServerChannel)(New InstanceContext(oSYSPROCOMMCallBack),
                                                                                    pBinding, pEndpoint)
 
 
@@ -436,8 +436,8 @@ Public Class InteropUserControl
 
     Private Sub CallServiceCopyFile()
         'We define the ServiceModel data types
-        Dim oFactory As System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServer) = Nothing
-        Dim oChannel As ISYSPROCOMMServer = Nothing
+        Dim oFactory As System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServerChannel) = Nothing
+        Dim oChannel As ISYSPROCOMMServerChannel = Nothing
 
         Try
             Dim oSYSPROCOMMCallBack As New ServerCallbackListener(UseCompression)
@@ -449,9 +449,9 @@ Public Class InteropUserControl
 
             'Build up a timeout that can wait for 7 days to timeout.
             pBinding.ReceiveTimeout = TimeSpan.FromDays(7)
-            pBinding.ReliableSession.InactivityTimeout = TimeSpan.FromHours(10)
+            If pBinding.ReliableSession IsNot Nothing Then pBinding.ReliableSession.InactivityTimeout = TimeSpan.FromHours(10)
 
-            oFactory = New System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServer)(New InstanceContext(oSYSPROCOMMCallBack),
+            oFactory = New System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServerChannel)(New InstanceContext(oSYSPROCOMMCallBack),
                                                                                           pBinding, pEndpoint)
 
 
@@ -615,13 +615,13 @@ Public Class InteropUserControl
         CreateClientBinding.Security.Transport.ClientCredentialType = System.ServiceModel.TcpClientCredentialType.None
 
 
-        CreateClientBinding.ReliableSession.Enabled = ReliableSession
+        If CreateClientBinding.ReliableSession IsNot Nothing Then CreateClientBinding.ReliableSession.Enabled = ReliableSession
 
     End Function
 
     Private Function GetReliableSession(ServiceEndpoint As String) As Boolean
         Dim oFactory As Object = Nothing
-        Dim oChannel As ISYSPROCOMMSettings = Nothing
+        Dim oChannel As ISYSPROCOMMSettingsChannel = Nothing
         Try
             Dim pBinding As System.ServiceModel.NetTcpBinding = CreateClientBinding()
             Dim pEndpoint As System.ServiceModel.EndpointAddress
@@ -637,7 +637,7 @@ Public Class InteropUserControl
 
 
             pEndpoint = New System.ServiceModel.EndpointAddress(New Uri(MainEndPointAddress.Replace("SOAP/Server", "SOAP/Settings")))
-            oFactory = New System.ServiceModel.ChannelFactory(Of ISYSPROCOMMSettings)(pBinding, pEndpoint)
+            oFactory = New System.ServiceModel.ChannelFactory(Of ISYSPROCOMMSettingsChannel)(pBinding, pEndpoint)
 
             oChannel = oFactory.CreateChannel()
             oChannel.Open()
