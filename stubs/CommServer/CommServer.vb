@@ -1,0 +1,84 @@
+' Stand-in for the real communications server, a separate host program that can't be had here. It
+' implements the project's own contracts on net.tcp so that InteropUserControl's calls are answered.
+
+<ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single, ConcurrencyMode:=ConcurrencyMode.Multiple)>
+Public Class CommServer
+    Implements ISYSPROCOMMServer, ISYSPROCOMMSettings
+
+    Private ReadOnly Subscribers As New List(Of String)
+
+    Private Shared Function Callback() As ISYSPROCOMMServerCallback
+        Return OperationContext.Current.GetCallbackChannel(Of ISYSPROCOMMServerCallback)()
+    End Function
+
+    Public Function GetSettingValue(ByVal SettingName As String, ByVal Parameter1 As String, ByVal Parameter2 As String) As String Implements ISYSPROCOMMSettings.GetSettingValue
+        Return If(ConfigurationManager.AppSettings(SettingName), String.Empty)
+    End Function
+
+    Public Function InitServerCommunication() As String Implements ISYSPROCOMMServer.InitServerCommunication
+        Return "Registered session " & If(OperationContext.Current.SessionId, Guid.NewGuid.ToString)
+    End Function
+
+    Public Function RetrieveCurrentSubscribers() As String Implements ISYSPROCOMMServer.RetrieveCurrentSubscribers
+        SyncLock Subscribers
+            Return String.Join(";", Subscribers)
+        End SyncLock
+    End Function
+
+    Public Function ServerStartup(ByVal Parameter1 As String, ByVal Parameter2 As String, ByVal Parameter3 As String) As Boolean Implements ISYSPROCOMMServer.ServerStartup
+        SyncLock Subscribers
+            Subscribers.Add(Parameter1)
+        End SyncLock
+        Callback().ServerStartupCallback(Parameter1, Parameter2, String.Empty)
+        Return True
+    End Function
+
+    Public Function ServerTransact(ByVal Parameter1 As String, ByVal Parameter2 As Byte(), ByVal Parameter3 As String) As Boolean Implements ISYSPROCOMMServer.ServerTransact
+        Dim Compression As New BELMEVELCompression(True)
+        Callback().ServerTransactCallback(Parameter1, Compression.CompressString(Compression.UncompressString(Parameter2)), String.Empty)
+        Return True
+    End Function
+
+    Public Function CopyFile(ByVal Parameter1 As String, ByVal Parameter2 As List(Of Byte()), ByVal Parameter3 As List(Of String), ByVal Parameter4 As String) As Boolean Implements ISYSPROCOMMServer.CopyFile
+        Dim Compression As New BELMEVELCompression(True)
+        Dim Payloads As New List(Of Byte())
+        Try
+            For i = 0 To Parameter3.Count - 1
+                If Parameter4 = "ClientToServer" Then
+                    Payloads.Add(Compression.CompressBytes(File.ReadAllBytes(Parameter3(i))))
+                Else
+                    File.WriteAllBytes(Parameter3(i), Compression.UncompressBytes(Parameter2(i)))
+                End If
+            Next
+            Callback().ServerCopyFileCallback(Parameter1, Payloads, Parameter3, Parameter4)
+        Catch ex As Exception
+            Callback().ServerCopyFileCallback(Parameter1, Payloads, Parameter3, ex.Message)
+        End Try
+        Return True
+    End Function
+End Class
+
+Public Module Program
+    ''' <summary>
+    ''' Hosts both contracts at net.tcp://127.0.0.1:Port/SOAP/Server and /SOAP/Settings.
+    ''' </summary>
+    Public Function Start(ByVal Port As Integer) As ServiceHost
+        Dim Binding As New NetTcpBinding(SecurityMode.None)
+        Binding.MaxReceivedMessageSize = Integer.MaxValue
+        Binding.MaxBufferSize = Integer.MaxValue
+        Binding.ReaderQuotas.MaxArrayLength = Integer.MaxValue
+        Binding.ReaderQuotas.MaxStringContentLength = Integer.MaxValue
+        Dim Host As New ServiceHost(New CommServer(), New Uri("net.tcp://127.0.0.1:" & Port & "/SOAP/"))
+        Host.AddServiceEndpoint(GetType(ISYSPROCOMMServer), Binding, "Server")
+        Host.AddServiceEndpoint(GetType(ISYSPROCOMMSettings), Binding, "Settings")
+        Host.Open()
+        Return Host
+    End Function
+
+    Sub Main(ByVal Args As String())
+        Dim Port As Integer = Integer.Parse(If(Args.Length > 0, Args(0), ConfigurationManager.AppSettings("port")))
+        Start(Port)
+        Console.WriteLine("Listening on net.tcp://127.0.0.1:" & Port & "/SOAP/Server")
+        Thread.Sleep(Timeout.Infinite)
+    End Sub
+End Module
