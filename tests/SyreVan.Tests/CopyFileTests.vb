@@ -1,0 +1,58 @@
+' Jobs 6 and 7: copying files to and from the server.
+Public Class CopyToServerTests
+    <Fact>
+    Public Sub EachSourceIsWrittenToItsTarget()
+        Dim Control As Object = Connect()
+        Dim Folder As String = NewFolder()
+        File.WriteAllText(Path.Combine(Folder, "a.txt"), "short")
+        File.WriteAllText(Path.Combine(Folder, "b.txt"), New String("b"c, 5000))
+        Dim P1 As String = "Copy", P3 As String = "ServerToClient"
+        Dim P2 As String = Path.Combine(Folder, "a.txt") & ";" & Path.Combine(Folder, "a.out") & "|" &
+                           Path.Combine(Folder, "b.txt") & ";" & Path.Combine(Folder, "b.out")
+        Assert.True(Control.CopyFile(P1, P2, P3))
+        Assert.Equal("short", File.ReadAllText(Path.Combine(Folder, "a.out")))
+        Assert.Equal(New String("b"c, 5000), File.ReadAllText(Path.Combine(Folder, "b.out")))
+        Assert.True(File.Exists(Path.Combine(Folder, "a.txt")))
+    End Sub
+End Class
+
+Public Class DeleteAfterCopyTests
+    <Fact>
+    Public Sub ServerToCDeletDeletesTheSources()
+        Dim Control As Object = Connect()
+        Dim Folder As String = NewFolder()
+        File.WriteAllText(Path.Combine(Folder, "a.txt"), "moved")
+        Dim P1 As String = "Move", P3 As String = "ServerToCDelet"
+        Dim P2 As String = Path.Combine(Folder, "a.txt") & ";" & Path.Combine(Folder, "a.out")
+        Assert.True(Control.CopyFile(P1, P2, P3))
+        Assert.Equal("moved", File.ReadAllText(Path.Combine(Folder, "a.out")))
+        Assert.False(File.Exists(Path.Combine(Folder, "a.txt")))
+    End Sub
+End Class
+
+Public Class CopyFromServerTests
+    <Fact>
+    Public Sub EachServerSourceIsWrittenLocally()
+        Dim Control As Object = Connect()
+        Dim Folder As String = NewFolder()
+        File.WriteAllText(Path.Combine(Folder, "server.txt"), New String("c"c, 3000))
+        Dim P1 As String = "Fetch", P3 As String = "ClientToServer"
+        Dim P2 As String = Path.Combine(Folder, "local.txt") & ";" & Path.Combine(Folder, "server.txt")
+        Assert.True(Control.CopyFile(P1, P2, P3))
+        Assert.Equal(New String("c"c, 3000), File.ReadAllText(Path.Combine(Folder, "local.txt")))
+        Assert.Null(P3)
+    End Sub
+End Class
+
+Public Class MissingServerFileTests
+    <Fact>
+    Public Sub ServerErrorComesBackInParameter3()
+        Dim Control As Object = Connect()
+        Dim Folder As String = NewFolder()
+        Dim P1 As String = "Fetch", P3 As String = "ClientToServer"
+        Dim P2 As String = Path.Combine(Folder, "local.txt") & ";" & Path.Combine(Folder, "missing.txt")
+        Control.CopyFile(P1, P2, P3)
+        Assert.Contains("missing.txt", P3)
+        Assert.False(File.Exists(Path.Combine(Folder, "local.txt")))
+    End Sub
+End Class
