@@ -58,6 +58,16 @@ Public Class CommServer
     End Function
 End Class
 
+''' <summary>
+''' A list of channels that keeps none (see Program.Start).
+''' </summary>
+Public Class Unlisted
+    Inherits SynchronizedCollection(Of Channels.IDuplexSessionChannel)
+
+    Protected Overrides Sub InsertItem(ByVal Index As Integer, ByVal Item As Channels.IDuplexSessionChannel)
+    End Sub
+End Class
+
 Public Module Program
     ''' <summary>
     ''' Hosts both contracts at net.tcp://127.0.0.1:Port/SOAP/Server and /SOAP/Settings.
@@ -68,10 +78,24 @@ Public Module Program
         Binding.MaxBufferSize = Integer.MaxValue
         Binding.ReaderQuotas.MaxArrayLength = Integer.MaxValue
         Binding.ReaderQuotas.MaxStringContentLength = Integer.MaxValue
+        ' Mono's listener can miss the wake-up for a connection that arrives as it re-arms, and the
+        ' transaction layer makes it wait ten minutes before looking again; without that layer it looks
+        ' again after ReceiveTimeout.
+        Dim Elements As Channels.BindingElementCollection = Binding.CreateBindingElements()
+        Elements.Remove(Of Channels.TransactionFlowBindingElement)()
+        Dim Listening As New Channels.CustomBinding(Elements) With {.ReceiveTimeout = TimeSpan.FromSeconds(5)}
         Dim Host As New ServiceHost(New CommServer(), New Uri("net.tcp://127.0.0.1:" & Port & "/SOAP/"))
-        Host.AddServiceEndpoint(GetType(ISYSPROCOMMServer), Binding, "Server")
-        Host.AddServiceEndpoint(GetType(ISYSPROCOMMSettings), Binding, "Settings")
+        Host.AddServiceEndpoint(GetType(ISYSPROCOMMServer), Listening, "Server")
+        Host.AddServiceEndpoint(GetType(ISYSPROCOMMSettings), Listening, "Settings")
+        ' Under Mono's default throttle the listener stops accepting at 10 open sessions.
+        Host.Description.Behaviors.Add(New Description.ServiceThrottlingBehavior With {.MaxConcurrentSessions = Integer.MaxValue, .MaxConcurrentCalls = Integer.MaxValue})
         Host.Open()
+        ' Mono's net.tcp listener checks each new connection against the channels it accepted, and drops
+        ' the connection when one of them is closing just then; given a list that keeps none, it drops none.
+        For Each Dispatcher As Dispatcher.ChannelDispatcher In Host.ChannelDispatchers
+            Dim Accepted As Reflection.FieldInfo = Dispatcher.Listener.GetType().GetField("accepted_channels", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            If Accepted IsNot Nothing Then Accepted.SetValue(Dispatcher.Listener, New Unlisted())
+        Next
         Return Host
     End Function
 

@@ -21,7 +21,8 @@ End Class
 Public Class SubscriberTests
     <Fact>
     Public Sub ListsTheSubscribersThatStarted()
-        Dim Control As Object = Connect()
+        Dim Endpoint As String = NewServer()
+        Dim Control As Object = Connect(Endpoint)
         Dim Name As String = "Subscriber" & Guid.NewGuid.ToString("N")
         Control.ServerStartup(Name, String.Empty, String.Empty)
         Assert.Contains(Name, CStr(Control.RetrieveCurrentSubscribers(Endpoint, String.Empty)))

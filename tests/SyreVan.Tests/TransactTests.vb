@@ -12,6 +12,11 @@ Public Class TransactTests
     End Sub
 End Class
 
+''' <summary>
+''' Runs with HelperTests, apart from the copies of CopyFileTests: once logging is on, Helper writes
+''' every session's lines through one module-wide file name.
+''' </summary>
+<Collection("Helper")>
 Public Class PerformanceLogTests
     <Fact>
     Public Sub OptlLogsTheTransactionAndLaterCopies()
@@ -40,7 +45,8 @@ Public Class HelperCollection
 End Class
 
 ''' <summary>
-''' Runs alone, after the over-the-wire tests, because Helper's count and totals are module-wide.
+''' Runs after the parallel over-the-wire tests, one at a time with PerformanceLogTests, because
+''' Helper's count and totals are module-wide.
 ''' </summary>
 <Collection("Helper")>
 Public Class HelperTests
