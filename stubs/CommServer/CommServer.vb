@@ -80,7 +80,7 @@ Public Module Program
         Binding.ReaderQuotas.MaxStringContentLength = Integer.MaxValue
         ' Mono's listener can miss the wake-up for a connection that arrives as it re-arms, and the
         ' transaction layer makes it wait ten minutes before looking again; without that layer it looks
-        ' again after ReceiveTimeout.
+        ' again after ReceiveTimeout, and each dispatcher holds Mono's listener itself (see below).
         Dim Elements As Channels.BindingElementCollection = Binding.CreateBindingElements()
         Elements.Remove(Of Channels.TransactionFlowBindingElement)()
         Dim Listening As New Channels.CustomBinding(Elements) With {.ReceiveTimeout = TimeSpan.FromSeconds(5)}
