@@ -2,7 +2,6 @@ Imports System.ServiceModel
 Imports System.IO
 
 Public Module Helper
-    Private LoggingPerformanceFileName As String
     Private Count As Integer
     ''' <summary>
     ''' Totals and Count are module-wide, so they build up across every session, even though each
@@ -21,7 +20,7 @@ Public Module Helper
         End If
         Dim DebugLoggingWriter As StreamWriter = Nothing
         ' Manage the logging log file
-        LoggingPerformanceFileName = Path.GetTempPath + "SYSPROCOMMLog_" + Session + "_Server.txt"
+        Dim LoggingPerformanceFileName As String = Path.GetTempPath + "SYSPROCOMMLog_" + Session + "_Server.txt"
         ' The header is written only when this session's file is first created. Later calls append
         ' below it.
         If File.Exists(LoggingPerformanceFileName) = False Then
@@ -50,15 +49,15 @@ Public Module Helper
         Try
             ' Work out the savings for all screens, except static screens which would constitute a large percentage of the saving
             If Not ScreenSetName.StartsWith("STC") Then
-                CumOriginalSize += OriginalSize
-                CumBeforeCompress += BeforeCompress
-                CumAfterCompress += AfterCompress
+                Threading.Interlocked.Add(CumOriginalSize, OriginalSize)
+                Threading.Interlocked.Add(CumBeforeCompress, BeforeCompress)
+                Threading.Interlocked.Add(CumAfterCompress, AfterCompress)
                 ' percentage Saving = (CumOriginalsize -CumCompsize)/CumOriginalsize * 100 
                 SavingPercentage = CInt(Math.Round((CumOriginalSize - CumAfterCompress) / CumOriginalSize * 100, 0))
                 ' S2C screens add to the totals but do not advance Count. They are logged with
                 ' "-----" instead.
                 If Not ScreenSetName.StartsWith("S2C") Then
-                    Count += 1
+                    Threading.Interlocked.Increment(Count)
                 End If
             End If
             Dim SavingPercentageMessage As Integer
@@ -68,7 +67,7 @@ Public Module Helper
 
 
             If ScreenSetName.StartsWith("STC") Then
-                Count += 1
+                Threading.Interlocked.Increment(Count)
                 ' STC lines have no cumulative columns.
                 LogPerformanceMessage(Session, String.Format("{0} {1} {2} {3} {4} {5} {6}% ", Count.ToString("D5"), Now.ToString("hh:mm:ss.fff"), ScreenSetName.PadRight(35), OriginalSize.ToString.PadLeft(8), BeforeCompress.ToString.PadLeft(8), AfterCompress.ToString.PadLeft(8), SavingPercentageMessage.ToString.PadLeft(6)))
             Else

@@ -469,6 +469,7 @@ Public Class InteropUserControl
 
             Dim pFilenames As List(Of String) = New List(Of String)
             Dim pSourceFileContentsCompressed As List(Of Byte()) = Nothing
+            Dim pFilesToDelete As List(Of String) = New List(Of String)
 
             If Parameter3 = "ServerToClient" _
             Or Parameter3 = "ServerToCDelet" Then
@@ -499,14 +500,8 @@ Public Class InteropUserControl
                         pFilenames.Add(pFileNameAndTarget(1))
 
                         If Parameter3 = "ServerToCDelet" Then
-                            'Delete the file as the process has already been completed.
-
-                            Try
-                                System.IO.File.Delete(pFileNameAndTarget(0))
-                            Catch ex As Exception
-                                'Do nothing as the file can no longer be found.
-                            End Try
-
+                            'Delete the file once the server has written it.
+                            pFilesToDelete.Add(pFileNameAndTarget(0))
                         End If
 
                     End If
@@ -545,6 +540,16 @@ Public Class InteropUserControl
 
             'Wait until the call back from the server occurs
             oSYSPROCOMMCallBack.WaitForCallback()
+
+            If oSYSPROCOMMCallBack.ReturnValue = True Then
+                For Each pFileToDelete As String In pFilesToDelete
+                    Try
+                        System.IO.File.Delete(pFileToDelete)
+                    Catch ex As Exception
+                        'Do nothing as the file can no longer be found.
+                    End Try
+                Next
+            End If
 
             Parameter1 = oSYSPROCOMMCallBack.Parameter1 'Table Name
             Parameter2 = oSYSPROCOMMCallBack.Parameter2 'XML data message array

@@ -80,6 +80,7 @@ Public Class ServerCallbackListener
 
             ' Stays True when a file write fails; that failure shows only in Parameter3.
             ReturnValue = True
+            Me.Parameter3 = Nothing
 
             If Parameter4 = "ClientToServer" Then
 

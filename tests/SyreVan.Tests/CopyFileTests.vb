@@ -27,6 +27,14 @@ Public Class DeleteAfterCopyTests
         Assert.True(Control.CopyFile(P1, P2, P3))
         Assert.Equal("moved", File.ReadAllText(Path.Combine(Folder, "a.out")))
         Assert.False(File.Exists(Path.Combine(Folder, "a.txt")))
+
+        ' A source stays when the server could not write its target.
+        File.WriteAllText(Path.Combine(Folder, "b.txt"), "kept")
+        P1 = "Move" : P3 = "ServerToCDelet"
+        P2 = Path.Combine(Folder, "b.txt") & ";" & Path.Combine(Folder, "missing", "b.out")
+        Control.CopyFile(P1, P2, P3)
+        Assert.Contains("missing", P3)
+        Assert.True(File.Exists(Path.Combine(Folder, "b.txt")))
     End Sub
 End Class
 
@@ -41,6 +49,12 @@ Public Class CopyFromServerTests
         Assert.True(Control.CopyFile(P1, P2, P3))
         Assert.Equal(New String("c"c, 3000), File.ReadAllText(Path.Combine(Folder, "local.txt")))
         Assert.Null(P3)
+
+        ' A listener that was called back with an error shows none for a later good copy.
+        Dim Listener As New ServerCallbackListener(True)
+        Listener.ServerCopyFileCallback("Fetch", New List(Of Byte()), Nothing, "ERROR: failed")
+        Listener.ServerCopyFileCallback("Fetch", New List(Of Byte()), Nothing, "ClientToServer")
+        Assert.Null(Listener.Parameter3)
     End Sub
 End Class
 

@@ -13,8 +13,8 @@ Public Class TransactTests
 End Class
 
 ''' <summary>
-''' Runs with HelperTests, apart from the copies of CopyFileTests: once logging is on, Helper writes
-''' every session's lines through one module-wide file name.
+''' Runs with HelperTests, apart from the copies of CopyFileTests: logging, once on, is on for every
+''' session, and Helper's count is module-wide.
 ''' </summary>
 <Collection("Helper")>
 Public Class PerformanceLogTests
