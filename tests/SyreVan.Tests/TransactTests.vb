@@ -12,11 +12,6 @@ Public Class TransactTests
     End Sub
 End Class
 
-''' <summary>
-''' Runs with HelperTests, apart from the copies of CopyFileTests: logging, once on, is on for every
-''' session, and Helper's count is module-wide.
-''' </summary>
-<Collection("Helper")>
 Public Class PerformanceLogTests
     <Fact>
     Public Sub OptlLogsTheTransactionAndLaterCopies()
@@ -45,8 +40,7 @@ Public Class HelperCollection
 End Class
 
 ''' <summary>
-''' Runs after the parallel over-the-wire tests, one at a time with PerformanceLogTests, because
-''' Helper's count and totals are module-wide.
+''' Runs alone, after the over-the-wire tests, because Helper's count and totals are module-wide.
 ''' </summary>
 <Collection("Helper")>
 Public Class HelperTests
