@@ -37,13 +37,13 @@ Public Class BELMEVELCompression
                 End If
 
                 Dim MSO As MemoryStream = New MemoryStream()
-                ' This resolves to Encoding.Default, the system ANSI code page, and
-                ' UncompressString uses the same, so both ends need matching code pages.
-                Dim textAsBytes As Byte() = System.Text.ASCIIEncoding.Default.GetBytes(InputString)
+                ' Encoding.Default is the system ANSI code page, and UncompressString uses the
+                ' same, so both ends need matching code pages.
+                Dim textAsBytes As Byte() = Encoding.Default.GetBytes(InputString)
 
                 If UseCompression Then
 
-                    MSO.WriteByte(255)
+                    MSO.WriteByte(CompressionFlag)
 
                     BELMEVELCompressionBitWriter.WriteInt32(textAsBytes.Length, MSO)
 
@@ -60,7 +60,7 @@ Public Class BELMEVELCompression
                         MSO.Close()
                         MSO.Dispose()
                         MSO = New MemoryStream()
-                        MSO.WriteByte(0)
+                        MSO.WriteByte(NoCompressionFlag)
 
                         BELMEVELCompressionBitWriter.WriteInt32(textAsBytes.Length, MSO)
 
@@ -71,7 +71,7 @@ Public Class BELMEVELCompression
 
                 Else
 
-                    MSO.WriteByte(0)
+                    MSO.WriteByte(NoCompressionFlag)
 
                     BELMEVELCompressionBitWriter.WriteInt32(textAsBytes.Length, MSO)
 
@@ -101,16 +101,15 @@ Public Class BELMEVELCompression
             End If
 
             Dim MSO As New MemoryStream()
-            Dim ISO() As Byte = InputBytes
 
             If UseCompression Then
 
-                MSO.WriteByte(255)
+                MSO.WriteByte(CompressionFlag)
 
-                BELMEVELCompressionBitWriter.WriteInt32(ISO.Length, MSO)
+                BELMEVELCompressionBitWriter.WriteInt32(InputBytes.Length, MSO)
 
                 Dim GZS As New GZipStream(MSO, CompressionMode.Compress)
-                GZS.Write(ISO, 0, ISO.Length)
+                GZS.Write(InputBytes, 0, InputBytes.Length)
                 GZS.Close()
 
                 If MSO.ToArray.Length > InputBytes.Length Then
@@ -118,22 +117,22 @@ Public Class BELMEVELCompression
                     MSO.Close()
                     MSO.Dispose()
                     MSO = New MemoryStream()
-                    MSO.WriteByte(0)
+                    MSO.WriteByte(NoCompressionFlag)
 
-                    BELMEVELCompressionBitWriter.WriteInt32(ISO.Length, MSO)
+                    BELMEVELCompressionBitWriter.WriteInt32(InputBytes.Length, MSO)
 
-                    MSO.Write(ISO, 0, ISO.Length)
+                    MSO.Write(InputBytes, 0, InputBytes.Length)
                     MSO.Close()
 
                 End If
 
             Else
 
-                MSO.WriteByte(0)
+                MSO.WriteByte(NoCompressionFlag)
 
-                BELMEVELCompressionBitWriter.WriteInt32(ISO.Length, MSO)
+                BELMEVELCompressionBitWriter.WriteInt32(InputBytes.Length, MSO)
 
-                MSO.Write(ISO, 0, ISO.Length)
+                MSO.Write(InputBytes, 0, InputBytes.Length)
                 MSO.Close()
 
             End If
@@ -197,7 +196,7 @@ Public Class BELMEVELCompression
                         Throw New Exception("The data block passed to the service is corrupt.")
                     End If
 
-                    Return System.Text.ASCIIEncoding.Default.GetString(ByteArray)
+                    Return Encoding.Default.GetString(ByteArray)
 
                 Else
                     Return String.Empty
