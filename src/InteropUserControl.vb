@@ -38,7 +38,6 @@ Public Class InteropUserControl
 
             Dim pBinding As System.ServiceModel.NetTcpBinding
             Dim pEndpoint As System.ServiceModel.EndpointAddress
-            Dim pEndPointAddress As String = String.Empty
 
             Dim pBindingType As String = String.Empty
 
@@ -113,7 +112,6 @@ Public Class InteropUserControl
 
             Dim pBinding As System.ServiceModel.NetTcpBinding
             Dim pEndpoint As System.ServiceModel.EndpointAddress
-            Dim pEndPointAddress As String = String.Empty
 
             Dim pBindingType As String = String.Empty
 
@@ -176,8 +174,6 @@ Public Class InteropUserControl
     Public Function ServerStartup(ByRef Parameter1 As String, ByRef Parameter2 As String, ByRef Parameter3 As String) As Boolean
         'This function call starts off the ServerStartup and waits for until all the ServerReply Messages are returned.
 
-        Dim oFactory As System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServer) = Nothing
-
         Try
             Me.Parameter1 = Parameter1
             Me.Parameter2 = Parameter2
@@ -205,8 +201,6 @@ Public Class InteropUserControl
     <System.Runtime.InteropServices.ComVisible(True)> _
     Public Function ServerTransact(ByRef Parameter1 As String, ByRef Parameter2 As String, ByRef Parameter3 As String) As Boolean
         'This function call starts off the ServerTransact and waits for until all the ServerReply Messages are returned.
-
-        Dim oFactory As System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServer) = Nothing
 
         Try
             Me.Parameter1 = Parameter1
@@ -236,8 +230,6 @@ Public Class InteropUserControl
     <System.Runtime.InteropServices.ComVisible(True)> _
     Public Function CopyFile(ByRef Parameter1 As String, ByRef Parameter2 As String, ByRef Parameter3 As String) As Boolean
         'This function call starts off the CopyFile and waits for until all the ServerReply Messages are returned.
-
-        Dim oFactory As System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMServer) = Nothing
 
         Try
             Me.Parameter1 = Parameter1
@@ -630,7 +622,6 @@ Public Class InteropUserControl
         Try
             Dim pBinding As System.ServiceModel.NetTcpBinding = CreateClientBinding()
             Dim pEndpoint As System.ServiceModel.EndpointAddress
-            Dim pEndPointAddress As String = String.Empty
 
             Dim pBindingType As String = String.Empty
 
