@@ -1,4 +1,4 @@
-' Job 8: the frame BELMEVELCompression writes and reads.
+' The frame BELMEVELCompression writes and reads.
 Public Class CompressionTests
     Private ReadOnly Compression As New BELMEVELCompression(True)
 

@@ -1,4 +1,4 @@
-' Jobs 6 and 7: copying files to and from the server.
+' Copying files to and from the server.
 Public Class CopyToServerTests
     <Fact>
     Public Sub EachSourceIsWrittenToItsTarget()

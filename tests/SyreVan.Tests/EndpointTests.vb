@@ -1,4 +1,4 @@
-' Jobs 1 to 3: registering the endpoint, listing subscribers and starting a session.
+' Registering the endpoint, listing subscribers and starting a session.
 Public Class EndpointTests
     <Fact>
     Public Sub RegistersTheEndpoint()

@@ -1,4 +1,4 @@
-' Jobs 4 and 5: a transaction, and the performance log that "optl=" turns on.
+' A transaction, and the performance log that "optl=" turns on.
 Public Class TransactTests
     <Fact>
     Public Sub CompressedDataComesBackUncompressed()
